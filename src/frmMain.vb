@@ -190,7 +190,7 @@ Public Class frmMain
     Private Declare Auto Function FindWindow Lib "USER32.DLL" Alias "FindWindow" _
       (ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
     Private Declare Auto Function FindWindowEx Lib "USER32.DLL" Alias "FindWindowEx" _
-             (ByVal hWndParent As IntPtr, ByVal hWndChildAfter As IntPtr, ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
+             (ByVal hWndParent As IntPtr, ByVal hWndChildAfter As IntPtr, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpClassName As String, <MarshalAs(UnmanagedType.LPTStr)> ByVal lpWindowName As String) As IntPtr
     Private Declare Auto Function SetParent Lib "USER32.DLL" Alias "SetParent" _
         (ByVal hWndChild As IntPtr, ByVal hWndNewParent As IntPtr) As IntPtr
 
