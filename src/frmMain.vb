@@ -24,8 +24,8 @@ Public Class frmMain
 
     '------------------------------------------------------------------------------
     Private Sub ApplySettings()
-        Left = My.Settings.Left
-        Top = My.Settings.Top
+        Left = My.Settings.Left + BaseLeft
+        Top = My.Settings.Top + BaseTop
         Dim FilePath As String = My.Settings.FilePath
         If System.IO.File.Exists(FilePath) Then         '画像ファイルがある
             If Not LoadPicture(FilePath) Then           '画像のロードに失敗した場合
