@@ -182,6 +182,7 @@ Public Class frmMain
                 ntiMain.Visible = False
             Case Windows.Forms.MouseButtons.Right
                 ' Closing fires FormClosing, which saves the position.
+                ntiMain.Visible = False
                 Me.Close()
         End Select
     End Sub
