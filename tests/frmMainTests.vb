@@ -3,7 +3,7 @@
 Public Class frmMainTests
 
     Private Shared ReadOnly Settings As PhotoFrame.My.MySettings = PhotoFrame.My.MySettings.Default
-    Private Shared ReadOnly Folder As String = System.IO.Directory.CreateDirectory(System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.GetRandomFileName())).FullName
+    Private Shared ReadOnly Folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
 
     ' frmMain, with its mouse events raised as the window raises them.
     Private Class Frame
@@ -25,7 +25,7 @@ Public Class frmMainTests
     End Class
 
     Private Shared Function Picture(ByVal Name As String, ByVal Width As Integer, ByVal Height As Integer) As String
-        Dim FilePath As String = System.IO.Path.Combine(Folder, Name)
+        Dim FilePath As String = Path.Combine(Folder, Name)
         Using Pict As New Bitmap(Width, Height)
             Pict.Save(FilePath, Imaging.ImageFormat.Png)
         End Using
@@ -55,6 +55,12 @@ Public Class frmMainTests
         End Try
     End Sub
 
+    Private Shared Function StartAnswering(ByVal FilePath As String) As Frame
+        Dim frm As Frame = Nothing
+        Answering(FilePath, Sub() frm = New Frame())
+        Return frm
+    End Function
+
     <Fact>
     Public Sub StartShowsSavedPictureAtSavedPosition()
         Settings.FilePath = Picture("saved.png", 30, 20)
@@ -70,10 +76,8 @@ Public Class frmMainTests
     <Fact>
     Public Sub FirstStartAsksForPictureAndRemembersIt()
         Dim Chosen As String = Picture("first.png", 40, 25)
-        Settings.FilePath = System.IO.Path.Combine(Folder, "missing.png")
-        Dim frm As Frame = Nothing
-        Answering(Chosen, Sub() frm = New Frame())
-        Using frm
+        Settings.FilePath = Path.Combine(Folder, "missing.png")
+        Using frm As Frame = StartAnswering(Chosen)
             Assert.Equal(New Size(40, 25), frm.Size)
             Assert.Equal(Chosen, Settings.FilePath)
         End Using
@@ -82,19 +86,17 @@ Public Class frmMainTests
     <Fact>
     Public Sub UnreadablePictureAsksAgain()
         Dim Chosen As String = Picture("instead.png", 35, 15)
-        Settings.FilePath = System.IO.Path.Combine(Folder, "text.png")
-        System.IO.File.WriteAllText(Settings.FilePath, "not a picture")
-        Dim frm As Frame = Nothing
-        Answering(Chosen, Sub() frm = New Frame())
-        Using frm
+        Settings.FilePath = Path.Combine(Folder, "text.png")
+        File.WriteAllText(Settings.FilePath, "not a picture")
+        Using frm As Frame = StartAnswering(Chosen)
             Assert.Equal(New Size(35, 15), frm.Size)
         End Using
     End Sub
 
     <Fact>
     Public Sub CancelAtFirstStartEndsProgram()
-        Dim Start As New ProcessStartInfo("mono", """" & System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PhotoFrame.exe") & """") With {.UseShellExecute = False}
-        Start.EnvironmentVariables("XDG_DATA_HOME") = System.IO.Directory.CreateDirectory(System.IO.Path.Combine(Folder, "empty")).FullName
+        Dim Start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PhotoFrame.exe") & """") With {.UseShellExecute = False}
+        Start.EnvironmentVariables("XDG_DATA_HOME") = Directory.CreateDirectory(Path.Combine(Folder, "empty")).FullName
         Using Program As Process = Process.Start(Start)
             Answering(Nothing, Sub() Assert.True(Program.WaitForExit(30000)))
             Assert.Equal(0, Program.ExitCode)
