@@ -144,8 +144,9 @@ Public Class frmMain
 
     Private Sub frmMain_MouseClick(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles MyBase.MouseClick
         If e.Button = Windows.Forms.MouseButtons.Right Then
-            ' If the path has no backslash, InStrRev gives 0 and the whole path is shown.
-            ntiMain.Text = "PhotoFrame: " & Mid(My.Settings.FilePath, InStrRev(My.Settings.FilePath, "\") + 1)
+            ' If the path has no backslash, InStrRev gives 0 and the whole path is shown. The tray
+            ' icon takes at most 63 characters, so a longer text is cut there.
+            ntiMain.Text = Mid("PhotoFrame: " & Mid(My.Settings.FilePath, InStrRev(My.Settings.FilePath, "\") + 1), 1, 63)
             ntiMain.Visible = True
             Hide()
         End If

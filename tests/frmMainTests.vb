@@ -142,6 +142,9 @@ Public Class frmMainTests
             Settings.FilePath = "C:\写真\cat.png"
             frm.MouseAt("Click", MouseButtons.Right)
             Assert.Equal("PhotoFrame: cat.png", frm.ntiMain.Text)
+            Settings.FilePath = "C:\写真\" & New String("a"c, 60) & ".png"
+            frm.MouseAt("Click", MouseButtons.Right)
+            Assert.Equal("PhotoFrame: " & New String("a"c, 51), frm.ntiMain.Text)
         End Using
     End Sub
 
