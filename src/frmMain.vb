@@ -91,6 +91,7 @@ Public Class frmMain
             ' The window takes the picture's pixel size.
             Width = Pict.Width
             Height = Pict.Height
+            If BackgroundImage IsNot Nothing Then BackgroundImage.Dispose() '前の画像を解放
             BackgroundImage = Pict
             Return True
         End If
