@@ -98,7 +98,6 @@ Public Class frmMain
     End Function
     '------------------------------------------------------------------------------
     Private Function SelectFile(ByVal CurrentFile As String) As Boolean
-        Dim res As DialogResult
         With opfImage
             .CheckFileExists = True
             .CheckPathExists = True
@@ -109,8 +108,7 @@ Public Class frmMain
             .RestoreDirectory = True
             .ShowReadOnly = False
             .Title = "画像ファイルの選択"
-            res = .ShowDialog()
-            If res = DialogResult.OK Then
+            If .ShowDialog() = DialogResult.OK Then
                 My.Settings.FilePath = .FileName
                 My.Settings.Save()
                 Return True
